@@ -299,6 +299,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             LookUpSWFeatureMatches = 0
                             LookupSWAllInside = 0
                             LookUpSWToleranceMatches = 0
+                            errorId = 0
 
                             For i = 0 To UBound(defmeasArray)
                                 defmeasArray(i).valid_featmatch = 0
