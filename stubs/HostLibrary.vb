@@ -97,12 +97,10 @@ Namespace dcsGrabEngNET.dcs_timer
         Public PercentFeatureMatch, PercentProximityMatch, PercentInSpecMatch As Double
 
         ''' <summary>
-        ''' Opens the sample's record where connString points and clears its result.
+        ''' Opens the sample's record where connString points.
         ''' </summary>
         Public Sub InitChild(connString As String)
             Me.ConnString = connString
-            Status = 0
-            ReportSentMessage = ""
         End Sub
     End Class
 
