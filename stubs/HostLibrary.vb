@@ -21,13 +21,13 @@ Namespace dgBASE_TRANS
         Public _Sessionid As Long
         Public _ValidationRule_ID As Integer
         Public defHeader As New TransDefHeader
-        Public _HeaderRec As New dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo
+        Public _HeaderRec As New Dcs_DataPullSessionInfo
         ' With no reference nominals the host hands one element that holds Nothing.
-        Public _ValidMeasArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE = {Nothing}
+        Public _ValidMeasArray() As Dcs_DataPullSessionInfo.MEASTYPE = {Nothing}
 
         ' In place of the host's database: each exported sample's measurements under original file
         ' name and sequence number.
-        Private Shared ReadOnly Stored As New System.Collections.Concurrent.ConcurrentDictionary(Of String, dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE())
+        Private Shared ReadOnly Stored As New System.Collections.Concurrent.ConcurrentDictionary(Of String, Dcs_DataPullSessionInfo.MEASTYPE())
 
         Public ReadOnly Property OriginalFileName As String
             Get
@@ -35,14 +35,14 @@ Namespace dgBASE_TRANS
             End Get
         End Property
 
-        Public MustOverride Function Translate(ByRef SampleArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSession_ChildInfo) As Integer
+        Public MustOverride Function Translate(ByRef SampleArray() As Dcs_DataPullSession_ChildInfo) As Integer
 
         ''' <summary>
         ''' Reads back what ExportData stored for that sample of that file, as the host reads its
         ''' database; Nothing when it stored nothing.
         ''' </summary>
-        Public Shared Function StoredMeasurements(origFileName As String, seqNo As String) As dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE()
-            Dim meas() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE = Nothing
+        Public Shared Function StoredMeasurements(origFileName As String, seqNo As String) As Dcs_DataPullSessionInfo.MEASTYPE()
+            Dim meas() As Dcs_DataPullSessionInfo.MEASTYPE = Nothing
             Stored.TryGetValue(origFileName & "|" & seqNo, meas)
             Return meas
         End Function
@@ -51,7 +51,7 @@ Namespace dgBASE_TRANS
         ''' Stores the sample's measurements and returns how many; 0 when that sample of that file
         ''' is stored already.
         ''' </summary>
-        Public Function ExportData(SampleArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSession_ChildInfo, measArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE,
+        Public Function ExportData(SampleArray() As Dcs_DataPullSession_ChildInfo, measArray() As Dcs_DataPullSessionInfo.MEASTYPE,
                                    seqNo As String, measDateTime As DateTime, header As TransDefHeader, logFile As String,
                                    origFileName As String, connString As String, firstTime As Boolean) As Integer
             If Not Stored.TryAdd(origFileName & "|" & seqNo, measArray) Then Return 0
@@ -61,7 +61,7 @@ Namespace dgBASE_TRANS
         ''' <summary>
         ''' Appends the sample's measurements to outFileName, one CSV line a measurement.
         ''' </summary>
-        Public Sub ExportData_DB2CSV(SampleArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSession_ChildInfo, measArray() As dcsGrabEngNET.dcs_timer.Dcs_DataPullSessionInfo.MEASTYPE,
+        Public Sub ExportData_DB2CSV(SampleArray() As Dcs_DataPullSession_ChildInfo, measArray() As Dcs_DataPullSessionInfo.MEASTYPE,
                                      seqNo As String, measDateTime As DateTime, header As TransDefHeader, logFile As String,
                                      origFileName As String, outFileName As String)
             Using out As New IO.StreamWriter(outFileName, True)

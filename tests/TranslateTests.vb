@@ -21,7 +21,7 @@ Public Class TranslateTests
     Private Function Translate(path As String, nominal As Integer, Optional reference() As Dcs_DataPullSessionInfo.MEASTYPE = Nothing,
                                Optional ruleId As Integer = 2) As (Result As Integer, Samples As Dcs_DataPullSession_ChildInfo())
         Dim plugin As New dgDATAPAGE_ACCUTECH_Plugin With {.FileName = path, ._strOrigFileName = path, .LogFile = path & ".log",
-                                                        .ConnString = "memory", ._Sessionid = 7, ._ValidationRule_ID = ruleId}
+                                                        ._ValidationRule_ID = ruleId}
         plugin.defHeader.IsNominal = nominal
         plugin._HeaderRec.IsNominal = nominal
         If reference IsNot Nothing Then plugin._ValidMeasArray = reference
