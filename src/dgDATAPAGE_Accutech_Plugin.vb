@@ -152,6 +152,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                     End If
                     SampleArray(idxSEQNUM).S_DateTime = datMEASDateTIME
                     SampleArray(idxSEQNUM).S_SequenceNumber = strSeqNosTemp(idxSEQNUM)
+                    idxSchDesc = strSeqNosTemp(idxSEQNUM)
 
                     sermeasArray.Clear()
 
@@ -164,7 +165,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                     ' measurements. MeasDir keeps the case as written, except that an upper-case
                     ' VECTOR becomes V.
                     For idxSENSE = 1 To idxSequenceNumber
-                        Select Case ACCUTECH_CSV_DATARECORDS(idxSENSE, 2).Trim.ToUpper
+                        Select Case Trim(ACCUTECH_CSV_DATARECORDS(idxSENSE, 2)).ToUpper
                             Case "X", "Y", "Z", "VECTOR"
 
                                 Dim SEREM_MEASUREMENT_INDEXED As New meas_with_index
@@ -396,13 +397,15 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Catch EX As Exception
             Dim STRexERRORMESSAGE As String
             STRexERRORMESSAGE = EX.Message
+            dcs_Stdio.AddStatusLog(STRexERRORMESSAGE, LogFile, 0)
+            errorId = -9
 
         End Try
 
         strOutFileTemp = defHeader.defOutFileName
 
-        ' The return value is the errorId left by the last sample processed, or 0 if no sample set
-        ' it.
+        ' The return value is the errorId left by the last sample processed, 0 if no sample set it,
+        ' or -9 if the file could not be opened or held no data.
         intOUTPUTSTATUS = errorId
         Return intOUTPUTSTATUS
     End Function

@@ -109,15 +109,16 @@ Public Class TranslateTests
     End Sub
 
     <Fact>
-    Public Sub UnreadableFilesGiveNoSampleAndUnreadableValuesStatusMinus9()
+    Public Sub UnreadableFilesReturnMinus9AndUnreadableValuesGiveTheirSampleMinus9()
         Dim nominals = LoadNominals()
         Dim wrongHeader = Translate(WriteCsv("wrong.csv", "Bal#,Desc.,GeoName,Nominal,S1", "1,HOLE1X,X,10,10"), 0, nominals)
         Dim headerOnly = Translate(WriteCsv("empty.csv", Header & "S1"), 0, nominals)
-        Dim notANumber = Translate(WriteCsv("nan.csv", Header & "S1,S2", "1,HOLE1X,X,10,0.5,0.3,abc,10"), 0, nominals)
+        Dim missing = Translate(IO.Path.Combine(Folder, "missing.csv"), 0, nominals)
+        Dim notANumber = Translate(WriteCsv("nan.csv", Header & "S1,S2", "1,HOLE1X,X,10,0.5,0.3,abc,10", ""), 0, nominals)
 
-        Assert.Equal((0, 0), (wrongHeader.Result, headerOnly.Result))
+        Assert.Equal((-9, -9, -9), (wrongHeader.Result, headerOnly.Result, missing.Result))
         Assert.Null(wrongHeader.Samples)
-        Assert.Null(headerOnly.Samples)
+        Assert.Contains("NO DATA FOUND", IO.File.ReadAllLines(IO.Path.Combine(Folder, "empty.csv.log")))
         Assert.Equal({-9, 1}, notANumber.Samples.Select(Function(s) s.Status))
         Assert.StartsWith("File could not be read", notANumber.Samples(0).ReportSentMessage)
     End Sub
