@@ -4,7 +4,6 @@ Imports ErrorsAndEvents
 
 
 Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plugin
-    Private dblNULLVALUE As Double = 99999999.0#
     Public Overrides Function Translate(ByRef SampleArray() As Dcs_DataPullSession_ChildInfo) As Integer
         Return DCSTRANS_DATAPAGE_GA(SampleArray)
     End Function
@@ -22,7 +21,6 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Dim strTRANS_VERSION As String = "1.0.0"
         Dim strAPPVERSION As String = "DCSTRANS_DATAPAGE_GA;v." & strTRANS_VERSION
         dcs_Stdio.AddStatusLog(strAPPVERSION, LogFile, 0)
-        Dim strOutFileTemp As String
 
         Dim DBLSPECLIMIT As Double = 30.0
         Dim DBLPOSTOL As Double = 80.0
@@ -41,8 +39,6 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Dim errorId As Long
         Dim idxSchDesc As String
 
-        Dim intOUTPUTSTATUS As Integer = -1
-
         'if the combined file option is set our starting point is the same for every
         'sample file we process...
         Dim blnFIRSTTIMEFLAG As Boolean
@@ -53,20 +49,15 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Dim defmeasArray() As Dcs_DataPullSessionInfo.MEASTYPE
         Dim FEATValid As Integer
 
-        Dim intCURMEAS As Integer = -1
         Dim sermeasArray As New System.Collections.Generic.List(Of meas_with_index)
         Dim strCURFILENAME As String
         ' Replace keeps the length, so the index found in the normalized path also cuts the
         ' original string after its last / or \.
         strCURFILENAME = _strOrigFileName.Substring(Replace(_strOrigFileName, "/", "\").LastIndexOf("\") + 1)
-        Dim idxSampleName As Integer = -1
-        Dim strSampleName As String = ""
-        Dim strSeqNos(0) As String
 
         Dim strSeqNosTemp() As String
         strSeqNosTemp = {""}
 
-        Dim FIRST_FLAG As Boolean = False
         Dim idxSequenceNumber As Integer = -1
         Dim intHEADERS As Integer = 0
         Dim intNumSeqNos As Integer = 0
@@ -74,7 +65,6 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         'LAST WRITE VALUE IS WHAT WE WANT TO STORE TO THE DB AS THE
         'MEAS DATE/TIME
         Dim datMEASDateTIME As DateTime = System.IO.File.GetLastWriteTime(FileName)
-        Dim blnsequencenumberpresent As Boolean = False
 
         Try
             Using ReadHDRFile As New System.IO.StreamReader(FileName)
@@ -156,11 +146,6 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
 
                     sermeasArray.Clear()
 
-                    Dim xnom As Double = "0"
-                    Dim ynom As Double = "0"
-                    Dim znom As Double = "0"
-                    Dim xnomT1 As String = ""
-                    Dim MeasName As String = ""
                     ' Row 0 is the header. Only rows whose GeoName is X, Y, Z or VECTOR become
                     ' measurements. MeasDir keeps the case as written, except that an upper-case
                     ' VECTOR becomes V.
@@ -175,8 +160,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                                 ' The last character of Desc. is cut off to give the feature name,
                                 ' e.g. "HOLE1X" becomes "HOLE1". An empty Desc. makes Substring
                                 ' throw, and the sample ends with status -9.
-                                MeasName = SEREM_MEASUREMENT_INDEXED.MeasName.Substring(0, SEREM_MEASUREMENT_INDEXED.MeasName.Length - 1).Trim
-                                SEREM_MEASUREMENT_INDEXED.MeasName = MeasName
+                                SEREM_MEASUREMENT_INDEXED.MeasName = SEREM_MEASUREMENT_INDEXED.MeasName.Substring(0, SEREM_MEASUREMENT_INDEXED.MeasName.Length - 1).Trim
                                 If SEREM_MEASUREMENT_INDEXED.MeasDir = "VECTOR" Then SEREM_MEASUREMENT_INDEXED.MeasDir = "V"
                                 ' These assignments convert the CSV text to Double implicitly.
                                 ' Text that is not a number throws, and the sample gets status -9.
@@ -377,11 +361,9 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             End If
                             SampleArray(idxSEQNUM).LoadEndDateTime = Now
                             SampleArray(idxSEQNUM).FeaturesLoaded = errorId
-                            intOUTPUTSTATUS = errorId
                         Else
                             SampleArray(idxSEQNUM).Status = errorId
                         End If
-                        If errorId > 0 Then intOUTPUTSTATUS = errorId
 
                     End If
                 Catch EX As Exception
@@ -395,19 +377,14 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
             Next
 
         Catch EX As Exception
-            Dim STRexERRORMESSAGE As String
-            STRexERRORMESSAGE = EX.Message
-            dcs_Stdio.AddStatusLog(STRexERRORMESSAGE, LogFile, 0)
+            dcs_Stdio.AddStatusLog(EX.Message, LogFile, 0)
             errorId = -9
 
         End Try
 
-        strOutFileTemp = defHeader.defOutFileName
-
         ' The return value is the errorId left by the last sample processed, 0 if no sample set it,
         ' or -9 if the file could not be opened or held no data.
-        intOUTPUTSTATUS = errorId
-        Return intOUTPUTSTATUS
+        Return errorId
     End Function
 
     ''' <summary>

@@ -10,7 +10,6 @@ Namespace dgBASE_TRANS
     Public Class TransDefHeader
         Public IsNominal As Integer
         Public defSINGLEOUTFILE As Boolean
-        Public defOutFileName As String = ""
     End Class
 
     Public MustInherit Class dgBASE_TRANS_Plugin
