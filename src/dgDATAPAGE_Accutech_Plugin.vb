@@ -22,9 +22,9 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Dim strAPPVERSION As String = "DCSTRANS_DATAPAGE_GA;v." & strTRANS_VERSION
         dcs_Stdio.AddStatusLog(strAPPVERSION, LogFile, 0)
 
-        Dim DBLSPECLIMIT As Double = 30.0
-        Dim DBLPOSTOL As Double = 80.0
-        Dim DBLNEGTOL As Double = 80.0
+        Dim DBLPROXIMITY_LIMIT As Double = 30.0
+        Dim DBLPROXIMITY_PERCENT As Double = 80.0
+        Dim DBLFEATMATCH_PERCENT As Double = 80.0
         Dim DBLINSPEC_PERCENT As Double = 0.0
         Dim bln_IsNOMINAL As Boolean = False
         ' The load is treated as nominal when the header says so or when there are no reference
@@ -33,9 +33,9 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
             bln_IsNOMINAL = True
         End If
 
-        Dim LookUpSWFeatureMatches As Integer = 0
-        Dim LookupSWAllInside As Integer = 0
-        Dim LookUpSWToleranceMatches As Integer = 0
+        Dim intNumFeatureMatch As Integer = 0
+        Dim intNumInSpecMatch As Integer = 0
+        Dim intNumProximityMatch As Integer = 0
         Dim errorId As Long
         Dim idxSchDesc As String
 
@@ -281,9 +281,9 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                         ' reference nominal| strictly below 30. In spec uses the reference limits,
                         ' with both ends inclusive.
                         If bln_IsNOMINAL = False Then
-                            LookUpSWFeatureMatches = 0
-                            LookupSWAllInside = 0
-                            LookUpSWToleranceMatches = 0
+                            intNumFeatureMatch = 0
+                            intNumInSpecMatch = 0
+                            intNumProximityMatch = 0
                             errorId = 0
 
                             For i = 0 To UBound(defmeasArray)
@@ -293,15 +293,15 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                                 For idxV = 0 To UBound(_ValidMeasArray)
                                     If defmeasArray(i).MeasName & "_" & defmeasArray(i).MeasDir = _ValidMeasArray(idxV).MeasName & "_" & _ValidMeasArray(idxV).MeasDir Then
                                         defmeasArray(i).valid_featmatch = 1
-                                        LookUpSWFeatureMatches = LookUpSWFeatureMatches + 1
-                                        If Math.Abs(defmeasArray(i).actl - _ValidMeasArray(idxV).nom) < DBLSPECLIMIT Then
+                                        intNumFeatureMatch = intNumFeatureMatch + 1
+                                        If Math.Abs(defmeasArray(i).actl - _ValidMeasArray(idxV).nom) < DBLPROXIMITY_LIMIT Then
                                             defmeasArray(i).valid_proximity = 1
-                                            LookUpSWToleranceMatches = LookUpSWToleranceMatches + 1
+                                            intNumProximityMatch = intNumProximityMatch + 1
                                         End If
                                         If (defmeasArray(i).actl <= _ValidMeasArray(idxV).udl And
                                             defmeasArray(i).actl >= _ValidMeasArray(idxV).ldl) Then
                                             defmeasArray(i).valid_InSpec = 1
-                                            LookupSWAllInside = LookupSWAllInside + 1
+                                            intNumInSpecMatch = intNumInSpecMatch + 1
                                         End If
                                         Exit For
                                     End If
@@ -312,22 +312,22 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             SampleArray(idxSEQNUM).NumNominals = _ValidMeasArray.Length
                             ' FEATValid is at least 1 here because the list is not empty. Example:
                             ' 9 of 10 features matched gives 90.
-                            SampleArray(idxSEQNUM).PercentFeatureMatch = LookUpSWFeatureMatches / FEATValid * 100
-                            SampleArray(idxSEQNUM).PercentInSpecMatch = LookupSWAllInside / FEATValid * 100
-                            SampleArray(idxSEQNUM).PercentProximityMatch = LookUpSWToleranceMatches / FEATValid * 100
-                            SampleArray(idxSEQNUM).NumFeatureMatch = LookUpSWFeatureMatches
-                            SampleArray(idxSEQNUM).NumProximityMatch = LookUpSWToleranceMatches
-                            SampleArray(idxSEQNUM).NumInSpecMatch = LookupSWAllInside
+                            SampleArray(idxSEQNUM).PercentFeatureMatch = intNumFeatureMatch / FEATValid * 100
+                            SampleArray(idxSEQNUM).PercentInSpecMatch = intNumInSpecMatch / FEATValid * 100
+                            SampleArray(idxSEQNUM).PercentProximityMatch = intNumProximityMatch / FEATValid * 100
+                            SampleArray(idxSEQNUM).NumFeatureMatch = intNumFeatureMatch
+                            SampleArray(idxSEQNUM).NumProximityMatch = intNumProximityMatch
+                            SampleArray(idxSEQNUM).NumInSpecMatch = intNumInSpecMatch
 
 
                             ' Only the first failing check sets errorId and the message. A name
                             ' match under 80 percent gives -2, and proximity under 80 gives -3.
                             ' With DBLINSPEC_PERCENT at 0, the -4 branch is reached only if that
                             ' threshold is raised.
-                            If SampleArray(idxSEQNUM).PercentFeatureMatch < DBLNEGTOL Then
+                            If SampleArray(idxSEQNUM).PercentFeatureMatch < DBLFEATMATCH_PERCENT Then
                                 errorId = -2
                                 SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] - Failed MeasName Validation."
-                            ElseIf SampleArray(idxSEQNUM).PercentProximityMatch < DBLPOSTOL Then
+                            ElseIf SampleArray(idxSEQNUM).PercentProximityMatch < DBLPROXIMITY_PERCENT Then
                                 errorId = -3
                                 SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] - Failed Proximity Validation."
                             ElseIf SampleArray(idxSEQNUM).PercentInSpecMatch < DBLINSPEC_PERCENT Then
