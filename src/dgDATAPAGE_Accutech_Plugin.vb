@@ -37,14 +37,14 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         Dim intNumInSpecMatch As Integer = 0
         Dim intNumProximityMatch As Integer = 0
         Dim errorId As Long
-        Dim idxSchDesc As String
+        Dim strSampleID As String
 
         'if the combined file option is set our starting point is the same for every
         'sample file we process...
         Dim blnFIRSTTIMEFLAG As Boolean
-        Dim strOpLogFILE As String
+        Dim strLINE As String
         blnFIRSTTIMEFLAG = defHeader.defSINGLEOUTFILE
-        strOpLogFILE = ""
+        strLINE = ""
 
         Dim defmeasArray() As Dcs_DataPullSessionInfo.MEASTYPE
         Dim FEATValid As Integer
@@ -55,12 +55,12 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         ' original string after its last / or \.
         strCURFILENAME = _strOrigFileName.Substring(Replace(_strOrigFileName, "/", "\").LastIndexOf("\") + 1)
 
-        Dim strSeqNosTemp() As String
-        strSeqNosTemp = {""}
+        Dim strSeqNos() As String
+        strSeqNos = {""}
 
-        Dim idxSequenceNumber As Integer = -1
-        Dim intHEADERS As Integer = 0
-        Dim intNumSeqNos As Integer = 0
+        Dim idxLINE As Integer = -1
+        Dim intNumSamples As Integer = 0
+        Dim intNumFields As Integer = 0
 
         'LAST WRITE VALUE IS WHAT WE WANT TO STORE TO THE DB AS THE
         'MEAS DATE/TIME
@@ -70,58 +70,58 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
             Using ReadHDRFile As New System.IO.StreamReader(FileName)
                 Do While ReadHDRFile.EndOfStream = False
                     Try
-                        strOpLogFILE = ReadHDRFile.ReadLine
-                        idxSequenceNumber = idxSequenceNumber + 1
-                        If idxSequenceNumber = 0 Then
+                        strLINE = ReadHDRFile.ReadLine
+                        idxLINE = idxLINE + 1
+                        If idxLINE = 0 Then
                             ' This prefix must stay identical to the one cut off two lines below.
                             ' If the header does not match, the exception is caught by the inner
-                            ' handler, intHEADERS stays 0, and the run stops at the "NO DATA
+                            ' handler, intNumSamples stays 0, and the run stops at the "NO DATA
                             ' FOUND" check.
-                            If strOpLogFILE.StartsWith("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,") = False Then _
+                            If strLINE.StartsWith("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,") = False Then _
                                 Throw New ApplicationException("HEADERS DO NOT MATCH SPECIFICATION FOR TRANSLATOR.")
-                            intNumSeqNos = strOpLogFILE.Split(",").GetLength(0)
+                            intNumFields = strLINE.Split(",").GetLength(0)
                             ' Every header field after the six fixed columns is a sample ID.
-                            ' Example: "...,NegTol,S1,S2" gives {"S1","S2"} and intHEADERS 2. A
+                            ' Example: "...,NegTol,S1,S2" gives {"S1","S2"} and intNumSamples 2. A
                             ' trailing comma adds an empty sample.
-                            strSeqNosTemp = strOpLogFILE.Substring("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,".Length).Split(",")
-                            intHEADERS = strSeqNosTemp.GetLength(0)
+                            strSeqNos = strLINE.Substring("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,".Length).Split(",")
+                            intNumSamples = strSeqNos.GetLength(0)
                         End If
                     Catch err As Exception
                     End Try
                 Loop
             End Using
 
-            ' After the first pass idxSequenceNumber is the index of the last line, so 0 means the
+            ' After the first pass idxLINE is the index of the last line, so 0 means the
             ' file holds only the header.
-            If intHEADERS = 0 Or idxSequenceNumber = 0 Then
+            If intNumSamples = 0 Or idxLINE = 0 Then
                 Throw New ApplicationException("NO DATA FOUND")
             End If
 
             ' The bounds are inclusive: one row per line, and one column more than the header has.
             ' A line with more fields than that throws inside the inner handler and keeps only the
             ' fields stored before the overflow.
-            Dim ACCUTECH_CSV_DATARECORDS(idxSequenceNumber, intNumSeqNos) As String
+            Dim ACCUTECH_CSV_DATARECORDS(idxLINE, intNumFields) As String
 
             Dim idxROW As Integer = -1
 
 
-            Using ReadACTLFile As New System.IO.StreamReader(FileName)
-                Do While ReadACTLFile.EndOfStream = False
+            Using ReadDATAFile As New System.IO.StreamReader(FileName)
+                Do While ReadDATAFile.EndOfStream = False
                     Try
-                        strOpLogFILE = ReadACTLFile.ReadLine
+                        strLINE = ReadDATAFile.ReadLine
                         idxROW = idxROW + 1
-                        Dim ACCUTECH_CSV_DATARECORD As String() = strOpLogFILE.Split(",")
+                        Dim ACCUTECH_CSV_DATARECORD As String() = strLINE.Split(",")
                         Dim idxCOL As Integer = -1
-                        For Each strHEAD In ACCUTECH_CSV_DATARECORD
+                        For Each strFIELD In ACCUTECH_CSV_DATARECORD
                             idxCOL = idxCOL + 1
-                            ACCUTECH_CSV_DATARECORDS(idxROW, idxCOL) = ACCUTECH_CSV_DATARECORD(idxCOL)
+                            ACCUTECH_CSV_DATARECORDS(idxROW, idxCOL) = strFIELD
                         Next
                     Catch err As Exception
                     End Try
                 Loop
             End Using
 
-            For idxSEQNUM = 0 To intHEADERS - 1
+            For idxSEQNUM = 0 To intNumSamples - 1
 
                 Try
 
@@ -141,15 +141,15 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                         SampleArray(idxSEQNUM).LoadType = "Actual"
                     End If
                     SampleArray(idxSEQNUM).S_DateTime = datMEASDateTIME
-                    SampleArray(idxSEQNUM).S_SequenceNumber = strSeqNosTemp(idxSEQNUM)
-                    idxSchDesc = strSeqNosTemp(idxSEQNUM)
+                    SampleArray(idxSEQNUM).S_SequenceNumber = strSeqNos(idxSEQNUM)
+                    strSampleID = strSeqNos(idxSEQNUM)
 
                     sermeasArray.Clear()
 
                     ' Row 0 is the header. Only rows whose GeoName is X, Y, Z or VECTOR become
                     ' measurements. MeasDir keeps the case as written, except that an upper-case
                     ' VECTOR becomes V.
-                    For idxSENSE = 1 To idxSequenceNumber
+                    For idxSENSE = 1 To idxLINE
                         Select Case Trim(ACCUTECH_CSV_DATARECORDS(idxSENSE, 2)).ToUpper
                             Case "X", "Y", "Z", "VECTOR"
 
@@ -326,13 +326,13 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             ' threshold is raised.
                             If SampleArray(idxSEQNUM).PercentFeatureMatch < DBLFEATMATCH_PERCENT Then
                                 errorId = -2
-                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] - Failed MeasName Validation."
+                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & strSampleID & "] - Failed MeasName Validation."
                             ElseIf SampleArray(idxSEQNUM).PercentProximityMatch < DBLPROXIMITY_PERCENT Then
                                 errorId = -3
-                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] - Failed Proximity Validation."
+                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & strSampleID & "] - Failed Proximity Validation."
                             ElseIf SampleArray(idxSEQNUM).PercentInSpecMatch < DBLINSPEC_PERCENT Then
                                 errorId = -4
-                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] - Failed SpecLimit Validation."
+                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & strSampleID & "] - Failed SpecLimit Validation."
                             End If
 
                         End If
@@ -346,7 +346,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             ' not inserted and kept as the status. Nominal loads get status 1
                             ' whatever ExportData returns.
                             If errorId <= 0 And defHeader.IsNominal = 0 Then
-                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & idxSchDesc & "] -Data not inserted to database. Possible duplicate file."
+                                SampleArray(idxSEQNUM).ReportSentMessage = " SampleID: [" & strSampleID & "] -Data not inserted to database. Possible duplicate file."
                                 SampleArray(idxSEQNUM).Status = errorId
                             Else
                                 SampleArray(idxSEQNUM).Status = 1
