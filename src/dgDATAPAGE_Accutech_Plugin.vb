@@ -178,16 +178,16 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                         End Select
                     Next
 
-                    Dim Xnom2 As Double = 0
-                    Dim Ynom2 As Double = 0
-                    Dim Znom2 As Double = 0
-                    Dim xnomT2 As String = ""
-                    Dim MeasName2 As String = ""
+                    Dim Xnom As Double = 0
+                    Dim Ynom As Double = 0
+                    Dim Znom As Double = 0
+                    Dim thisMeasName As String = ""
+                    Dim groupMeasName As String = ""
 
                     ' Sorting by name puts all axis rows of one feature together so the loop below
                     ' can collect its X, Y and Z nominals. List.Sort is not stable, so the row
                     ' order within a group is lost until the sort by Index further down.
-                    sermeasArray.Sort(AddressOf comparemeaswithindex)
+                    sermeasArray.Sort(AddressOf comparemeasname)
 
                     ' When the name changes, the nominals collected so far are written to every
                     ' row of the previous feature. An axis with no row stays 0. Example: HOLE1
@@ -195,51 +195,51 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                     ' xnom 10, ynom 20 and znom 0.
                     For Each thisMeas As meas_with_index In sermeasArray
 
-                        xnomT2 = thisMeas.MeasName
+                        thisMeasName = thisMeas.MeasName
 
-                        If MeasName2 = "" Then
-                            MeasName2 = xnomT2
+                        If groupMeasName = "" Then
+                            groupMeasName = thisMeasName
                         End If
 
-                        If xnomT2 <> MeasName2 Then
-                            Dim do_once As Integer = -1
+                        If thisMeasName <> groupMeasName Then
+                            Dim foundGroup As Integer = -1
                             ' The list is sorted by name, so once the scan has passed the group no
                             ' later row can match and it stops.
                             For Each thismeas2 As meas_with_index In sermeasArray
-                                If thismeas2.MeasName = MeasName2 Then
-                                    do_once = 1
-                                    thismeas2.xnom = Xnom2
-                                    thismeas2.ynom = Ynom2
-                                    thismeas2.znom = Znom2
+                                If thismeas2.MeasName = groupMeasName Then
+                                    foundGroup = 1
+                                    thismeas2.xnom = Xnom
+                                    thismeas2.ynom = Ynom
+                                    thismeas2.znom = Znom
                                 End If
-                                If thismeas2.MeasName <> MeasName2 And do_once = 1 Then
+                                If thismeas2.MeasName <> groupMeasName And foundGroup = 1 Then
                                     Exit For
                                 End If
                             Next
 
-                            Xnom2 = 0
-                            Ynom2 = 0
-                            Znom2 = 0
-                            MeasName2 = xnomT2
+                            Xnom = 0
+                            Ynom = 0
+                            Znom = 0
+                            groupMeasName = thisMeasName
                         End If
 
                         Select Case thisMeas.MeasDir.ToUpper
                             Case "X"
-                                Xnom2 = thisMeas.nom
+                                Xnom = thisMeas.nom
                             Case "Y"
-                                Ynom2 = thisMeas.nom
+                                Ynom = thisMeas.nom
                             Case "Z"
-                                Znom2 = thisMeas.nom
+                                Znom = thisMeas.nom
                         End Select
                     Next
 
                     ' The last feature never sees a name change, so its nominals are written here
                     ' after the loop.
                     For Each thismeas2 As meas_with_index In sermeasArray
-                        If thismeas2.MeasName = xnomT2 Then
-                            thismeas2.xnom = Xnom2
-                            thismeas2.ynom = Ynom2
-                            thismeas2.znom = Znom2
+                        If thismeas2.MeasName = thisMeasName Then
+                            thismeas2.xnom = Xnom
+                            thismeas2.ynom = Ynom
+                            thismeas2.znom = Znom
                         End If
                     Next
 
@@ -473,7 +473,7 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
     ''' <summary>
     ''' Orders by feature name only, so the axis rows of one feature end up together.
     ''' </summary>
-    Private Shared Function comparemeaswithindex(ByVal x As meas_with_index, ByVal y As meas_with_index) As Integer
+    Private Shared Function comparemeasname(ByVal x As meas_with_index, ByVal y As meas_with_index) As Integer
         Return x.MeasName.CompareTo(y.MeasName)
     End Function
     Private Shared Function compareindex(ByVal x As meas_with_index, ByVal y As meas_with_index) As Integer
