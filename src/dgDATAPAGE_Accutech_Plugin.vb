@@ -55,8 +55,8 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
         ' original string after its last / or \.
         strCURFILENAME = _strOrigFileName.Substring(Replace(_strOrigFileName, "/", "\").LastIndexOf("\") + 1)
 
-        Dim strSeqNos() As String
-        strSeqNos = {""}
+        Dim strSeqNosTemp() As String
+        strSeqNosTemp = {""}
 
         Dim idxLINE As Integer = -1
         Dim intNumSamples As Integer = 0
@@ -83,8 +83,8 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                             ' Every header field after the six fixed columns is a sample ID.
                             ' Example: "...,NegTol,S1,S2" gives {"S1","S2"} and intNumSamples 2. A
                             ' trailing comma adds an empty sample.
-                            strSeqNos = strLINE.Substring("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,".Length).Split(",")
-                            intNumSamples = strSeqNos.GetLength(0)
+                            strSeqNosTemp = strLINE.Substring("Bal#,Desc.,GeoName,Nominal,PosTol,NegTol,".Length).Split(",")
+                            intNumSamples = strSeqNosTemp.GetLength(0)
                         End If
                     Catch err As Exception
                     End Try
@@ -141,8 +141,8 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                         SampleArray(idxSEQNUM).LoadType = "Actual"
                     End If
                     SampleArray(idxSEQNUM).S_DateTime = datMEASDateTIME
-                    SampleArray(idxSEQNUM).S_SequenceNumber = strSeqNos(idxSEQNUM)
-                    strSampleID = strSeqNos(idxSEQNUM)
+                    SampleArray(idxSEQNUM).S_SequenceNumber = strSeqNosTemp(idxSEQNUM)
+                    strSampleID = strSeqNosTemp(idxSEQNUM)
 
                     sermeasArray.Clear()
 
@@ -178,11 +178,11 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                         End Select
                     Next
 
-                    Dim Xnom As Double = 0
-                    Dim Ynom As Double = 0
-                    Dim Znom As Double = 0
+                    Dim Xnom2 As Double = 0
+                    Dim Ynom2 As Double = 0
+                    Dim Znom2 As Double = 0
                     Dim thisMeasName As String = ""
-                    Dim groupMeasName As String = ""
+                    Dim MeasName2 As String = ""
 
                     ' Sorting by name puts all axis rows of one feature together so the loop below
                     ' can collect its X, Y and Z nominals. List.Sort is not stable, so the row
@@ -197,39 +197,39 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
 
                         thisMeasName = thisMeas.MeasName
 
-                        If groupMeasName = "" Then
-                            groupMeasName = thisMeasName
+                        If MeasName2 = "" Then
+                            MeasName2 = thisMeasName
                         End If
 
-                        If thisMeasName <> groupMeasName Then
+                        If thisMeasName <> MeasName2 Then
                             Dim foundGroup As Integer = -1
                             ' The list is sorted by name, so once the scan has passed the group no
                             ' later row can match and it stops.
                             For Each thismeas2 As meas_with_index In sermeasArray
-                                If thismeas2.MeasName = groupMeasName Then
+                                If thismeas2.MeasName = MeasName2 Then
                                     foundGroup = 1
-                                    thismeas2.xnom = Xnom
-                                    thismeas2.ynom = Ynom
-                                    thismeas2.znom = Znom
+                                    thismeas2.xnom = Xnom2
+                                    thismeas2.ynom = Ynom2
+                                    thismeas2.znom = Znom2
                                 End If
-                                If thismeas2.MeasName <> groupMeasName And foundGroup = 1 Then
+                                If thismeas2.MeasName <> MeasName2 And foundGroup = 1 Then
                                     Exit For
                                 End If
                             Next
 
-                            Xnom = 0
-                            Ynom = 0
-                            Znom = 0
-                            groupMeasName = thisMeasName
+                            Xnom2 = 0
+                            Ynom2 = 0
+                            Znom2 = 0
+                            MeasName2 = thisMeasName
                         End If
 
                         Select Case thisMeas.MeasDir.ToUpper
                             Case "X"
-                                Xnom = thisMeas.nom
+                                Xnom2 = thisMeas.nom
                             Case "Y"
-                                Ynom = thisMeas.nom
+                                Ynom2 = thisMeas.nom
                             Case "Z"
-                                Znom = thisMeas.nom
+                                Znom2 = thisMeas.nom
                         End Select
                     Next
 
@@ -237,9 +237,9 @@ Public Class dgDATAPAGE_ACCUTECH_Plugin : Inherits dgBASE_TRANS.dgBASE_TRANS_Plu
                     ' after the loop.
                     For Each thismeas2 As meas_with_index In sermeasArray
                         If thismeas2.MeasName = thisMeasName Then
-                            thismeas2.xnom = Xnom
-                            thismeas2.ynom = Ynom
-                            thismeas2.znom = Znom
+                            thismeas2.xnom = Xnom2
+                            thismeas2.ynom = Ynom2
+                            thismeas2.znom = Znom2
                         End If
                     Next
 
